@@ -656,7 +656,7 @@ Public Class FTDI_I2C_Device
     End Sub
 
     ''' <summary>
-    ''' Reads the twelve calibration coefficients into CChannels at index phy_id and returns the
+    ''' Reads the twelve calibration coefficients into CChannels at index ch_id and returns the
     ''' same config object.
     ''' </summary>
     Public Overrides Function ReadCalibration(ByRef config As tChannelConfiguration, port As Integer, ch_id As Integer, phy_id As Integer) As Object
@@ -665,40 +665,40 @@ Public Class FTDI_I2C_Device
         Dim v0 As Double
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VREFM2), &H0)
 
-        config.CChannels(phy_id).Vref1.value = v0
+        config.CChannels(ch_id).Vref1.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VREFM), &H0)
 
-        config.CChannels(phy_id).Vref2.value = v0
+        config.CChannels(ch_id).Vref2.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VREFQ), &H0)
 
-        config.CChannels(phy_id).Vref3.value = v0
+        config.CChannels(ch_id).Vref3.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, IOUTM2), &H0)
 
-        config.CChannels(phy_id).Iref1.value = v0
+        config.CChannels(ch_id).Iref1.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, IOUTM), &H0)
 
-        config.CChannels(phy_id).Iref2.value = v0
+        config.CChannels(ch_id).Iref2.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, IOUTQ), &H0)
 
-        config.CChannels(phy_id).Iref3.value = v0
+        config.CChannels(ch_id).Iref3.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VM2), &H0)
 
-        config.CChannels(phy_id).V1.value = v0
+        config.CChannels(ch_id).V1.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VM), &H0)
 
-        config.CChannels(phy_id).V2.value = v0
+        config.CChannels(ch_id).V2.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VQ), &H0)
 
-        config.CChannels(phy_id).V3.value = v0
+        config.CChannels(ch_id).V3.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VOUTM2), &H0)
 
-        config.CChannels(phy_id).Vout1.value = v0
+        config.CChannels(ch_id).Vout1.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VOUTM), &H0)
 
-        config.CChannels(phy_id).Vout2.value = v0
+        config.CChannels(ch_id).Vout2.value = v0
         v0 = BAToSingle(FDC.RegisterModuleRead(port, VOUTQ), &H0)
 
-        config.CChannels(phy_id).Vout3.value = v0
+        config.CChannels(ch_id).Vout3.value = v0
 
         mymtx.ReleaseMutex()
         Return config

@@ -748,9 +748,9 @@ Public Class NIpTimeInspectorDataProvider
     End Function
 
     Public Function EnumerateConnectedChannels() As List(Of Channel)
-        ' Returns the internal VirtualChannels list itself, not ConnectedVirtualChannels. A caller
+        ' Returns the internal ConnectedVirtualChannels list itself, the running channels. A caller
         ' that changes it changes what DataTimer polls and what StartRecording writes.
-        Return (VirtualChannels)
+        Return (ConnectedVirtualChannels)
 
     End Function
 
@@ -758,6 +758,16 @@ Public Class NIpTimeInspectorDataProvider
         Dim Chs As List(Of Channel)
         Dim error_flag As Boolean
 
+        Chs = EnumerateConnectedChannels()
+        If Chs.Count = 0 Then
+            error_flag = True
+        Else
+            CurrentAcquisitionState = New tAcquisitionStatus(Chs.Count)
+            CurrentAcquisitionState.AcqStatus = tAcquisitionStatus.tAcqStatus._RUNNING
+            CurrentAcquisitionState.StartTime = Now
+            _timerData.Start()
+            RaiseEvent AcquisitionStatusChanged(CurrentAcquisitionState)
+        End If
     End Sub
 
     Public Sub SetConfiguration(_GeneralConfiguration As tChannelConfiguration)
