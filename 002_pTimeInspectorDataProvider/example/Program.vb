@@ -69,6 +69,7 @@ Module Program
         provider.StopRecording()
         Console.WriteLine("Recorded to " & args(args.Length - 1))
 
+        provider.RemoveVritualChannels(paths)
         provider.RemoveDevice(device)
         Console.WriteLine("Removed: " & provider.EnumerateChannels().Count & " channels left, device status " & device.Status.ToString() & ", PHY disconnected: " & device.PHY.DisconnectDevice())
     End Sub
