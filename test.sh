@@ -6,4 +6,4 @@ cd "$(dirname "$0")"
 gcc -shared -fPIC -o stubs/ptyserial/ptyserial.so stubs/ptyserial/ptyserial.c -ldl
 dotnet build SiPMBiasTools.slnx
 export MONO_IOMAP=all LD_PRELOAD="$PWD/stubs/ptyserial/ptyserial.so"
-xvfb-run -a dotnet test SiPMBiasTools.slnx --no-build
+xvfb-run -a dotnet test SiPMBiasTools.slnx --no-build -m:1

@@ -14,12 +14,13 @@ Public Class ModuleRig
     Public RegisterFile As String = Path.GetTempFileName()
     Public Shared ReadOnly Root As String = FindRoot()
     Private socat As Process
+    Private link As String
 
     Public Sub New(kind As String, Optional options As String = "")
         File.Copy(Path.Combine(Root, "stubs", "Module", "module800.txt"), RegisterFile, True)
         Select Case kind
             Case "serial"
-                Dim link = Path.Combine(Path.GetTempPath(), "ttyModule" & Guid.NewGuid().ToString("N").Substring(0, 8))
+                link = Path.Combine(Path.GetTempPath(), "ttyModule" & Guid.NewGuid().ToString("N").Substring(0, 8))
                 StartModule(link, options)
                 While Not File.Exists(link)
                     Threading.Thread.Sleep(50)
@@ -113,6 +114,9 @@ Public Class ModuleRig
         If socat IsNot Nothing Then
             socat.Kill()
             socat.WaitForExit()
+        End If
+        If link IsNot Nothing Then
+            File.Delete(link)
         End If
     End Sub
 End Class

@@ -222,14 +222,14 @@ namespace ZeusUpgrader
                     {
                         if (i == (51 + 203))
                         {
-                            // Addresses 251 to 254 are stored in array slots 36 to 39, since 51 +
-                            // 164 = 215. For example, address 251 goes to slot 36 and address 254
-                            // to slot 39.
-                            RegistersValues[i - (51 + 164)] = ReadInt(i);
+                            // Addresses 251 to 254 are stored in array slots 87 to 90, the free
+                            // slots after the analyzer parameters (address - 164). Address 254,
+                            // the serial number, goes to slot 90, which names the recovery file.
+                            RegistersValues[i - 164] = ReadInt(i);
                         }
                         else
                         {
-                            RegistersValues[i - (51 + 164)] = ReadDouble(i);
+                            RegistersValues[i - 164] = ReadDouble(i);
                         }
                     }
 
@@ -363,9 +363,12 @@ namespace ZeusUpgrader
                     if (data_in.Contains("ERROR"))
                     {
                         // These two commands are sent without reading their replies. Any reply
-                        // lines stay in the input buffer until a later ReadExisting drops them.
+                        // lines are dropped once they have had time to arrive, so that the next
+                        // read gets the answer to its own request.
                         comport.WriteLine("AT+MACHINE");
                         comport.WriteLine("AT+NIPROGSNPD");
+                        System.Threading.Thread.Sleep(300);
+                        comport.ReadExisting();
                         return true;
                     }
                     else
@@ -650,13 +653,13 @@ namespace ZeusUpgrader
                     // 252 is read and saved but never written back.
                     if ((i == (51 + 200)) | (i == (51 + 203)))  // Integer parameters
                     {                        
-                        WriteInt(i, Convert.ToInt32(RegistersValues[i - (51 + 164)]));
+                        WriteInt(i, Convert.ToInt32(RegistersValues[i - 164]));
                     }
                     else
                     {
                         if (i != (51 + 201))
                         {
-                            WriteDouble(i, Convert.ToDouble(RegistersValues[i - (51 + 164)]));                        
+                            WriteDouble(i, Convert.ToDouble(RegistersValues[i - 164]));                        
                         }
                     }
                 }
