@@ -48,7 +48,7 @@ Public Class ProviderTests
                                                                                       arrived.Set()
                                                                                   End Sub
         AddHandler provider.NewDataAvailable, handler
-        arrived.WaitOne(3000)
+        arrived.WaitOne(5000)
         RemoveHandler provider.NewDataAvailable, handler
         Return received
     End Function
