@@ -43,12 +43,8 @@ Public Class ModuleRig
                 Dim i2c As New FTDI_I2C_Device
                 Connected = i2c.ConnectDevice(PHYclass.ConnectMode.I2C, cable)
                 Port = 80
-                For Each entry In File.ReadAllLines(RegisterFile)
-                    Dim kv = entry.Split("="c)
-                    If Not kv(0).Contains(",") Then
-                        Dim value = If(kv(1) = "true", 1, If(kv(1) = "false", 0, Double.Parse(kv(1), Globalization.CultureInfo.InvariantCulture)))
-                        i2c.FDC.RegisterModuleWrite(80, CUShort(kv(0)), i2c.GetBytesSingle(value))
-                    End If
+                For Each register In FileRegisters()
+                    i2c.FDC.RegisterModuleWrite(80, CUShort(register.Key), i2c.GetBytesSingle(register.Value))
                 Next
                 PHY = i2c
         End Select
@@ -93,13 +89,23 @@ Public Class ModuleRig
             Dim i2c = CType(PHY, FTDI_I2C_Device)
             Return i2c.BAToSingle(i2c.FDC.RegisterModuleRead(80, address), 0)
         End If
+        Dim value As Double = 0
+        FileRegisters().TryGetValue(address, value)
+        Return value
+    End Function
+
+    ''' <summary>
+    ''' Channel 0's registers in the register file; flags (true/false) as 1 and 0.
+    ''' </summary>
+    Private Function FileRegisters() As Dictionary(Of Integer, Double)
+        Dim registers As New Dictionary(Of Integer, Double)
         For Each entry In File.ReadAllLines(RegisterFile)
             Dim kv = entry.Split("="c)
-            If kv(0) = address.ToString() Then
-                Return If(kv(1) = "true", 1, If(kv(1) = "false", 0, Double.Parse(kv(1), Globalization.CultureInfo.InvariantCulture)))
+            If Not kv(0).Contains(",") Then
+                registers(Integer.Parse(kv(0))) = If(kv(1) = "true", 1, If(kv(1) = "false", 0, Double.Parse(kv(1), Globalization.CultureInfo.InvariantCulture)))
             End If
         Next
-        Return 0
+        Return registers
     End Function
 
     ''' <summary>

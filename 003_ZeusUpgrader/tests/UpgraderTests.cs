@@ -29,10 +29,7 @@ public class UpgraderTests : IDisposable
 
     private static string ModuleRegisters(int serialNumber)
     {
-        string root = AppDomain.CurrentDomain.BaseDirectory;
-        while (!File.Exists(Path.Combine(root, "stubs", "module.sh")))
-            root = Path.GetDirectoryName(root.TrimEnd('/'));
-        return File.ReadAllText(Path.Combine(root, "stubs", "Module", "module800.txt")).Replace("254=800", "254=" + serialNumber);
+        return File.ReadAllText(Path.Combine(SerialModule.Root, "stubs", "Module", "module800.txt")).Replace("254=800", "254=" + serialNumber);
     }
 
     // An Intel HEX file of data records of 16 bytes and the end-of-file record.

@@ -95,6 +95,7 @@ public sealed class Window : IDisposable
 // The module stand-in on a pseudo-terminal linked at a /dev/ttyUSB name, which Form1 lists.
 public sealed class SerialModule : IDisposable
 {
+    public static readonly string Root = FindRoot();
     public readonly string Port;
     public readonly string RegisterFile = Path.GetTempFileName();
     private readonly Process socat;
@@ -104,12 +105,18 @@ public sealed class SerialModule : IDisposable
         Port = port;
         File.Delete(port);
         File.WriteAllText(RegisterFile, registers);
+        socat = Process.Start(new ProcessStartInfo("bash", "\"" + Path.Combine(Root, "stubs", "module.sh") + "\" " + port + " \"" + RegisterFile + "\" " + options) { UseShellExecute = false });
+        for (int i = 0; i < 200 && !File.Exists(port); i++)
+            Thread.Sleep(50);
+    }
+
+    // The project's root: the folder above the test's output folder that holds stubs/module.sh.
+    private static string FindRoot()
+    {
         string root = AppDomain.CurrentDomain.BaseDirectory;
         while (!File.Exists(Path.Combine(root, "stubs", "module.sh")))
             root = Path.GetDirectoryName(root.TrimEnd('/'));
-        socat = Process.Start(new ProcessStartInfo("bash", "\"" + Path.Combine(root, "stubs", "module.sh") + "\" " + port + " \"" + RegisterFile + "\" " + options) { UseShellExecute = false });
-        for (int i = 0; i < 200 && !File.Exists(port); i++)
-            Thread.Sleep(50);
+        return root;
     }
 
     public string ImageFile

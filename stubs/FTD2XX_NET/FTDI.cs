@@ -241,7 +241,7 @@ namespace FTD2XX_NET
         private void UpdateLines()
         {
             bool newScl = !((pinDirection & 0x01) != 0 && (pinValue & 0x01) == 0);
-            bool newSda = !(((pinDirection & 0x02) != 0 && (pinValue & 0x02) == 0) || moduleHoldsSdaLow);
+            bool newSda = !(EngineHoldsSdaLow() || moduleHoldsSdaLow);
             bool oldScl = scl, oldSda = sda;
             scl = newScl;
             sda = newSda;
@@ -258,10 +258,15 @@ namespace FTD2XX_NET
                 ClockFall();
         }
 
+        private bool EngineHoldsSdaLow()
+        {
+            return (pinDirection & 0x02) != 0 && (pinValue & 0x02) == 0;
+        }
+
         private void DriveSda(bool low)
         {
             moduleHoldsSdaLow = low;
-            sda = !(((pinDirection & 0x02) != 0 && (pinValue & 0x02) == 0) || low);
+            sda = !(EngineHoldsSdaLow() || low);
         }
 
         private void StartCondition()
