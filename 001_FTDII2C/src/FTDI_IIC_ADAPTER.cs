@@ -372,6 +372,11 @@ namespace FTDI_I2C
             AppStatus = I2C_SendByteAndCheckACK((byte)module_reg);
             if (AppStatus != 0)
                 return returndata;
+            if (I2C_Ack == false)
+            {
+                I2C_SetStop();
+                return returndata;
+            }
             AppStatus = I2C_SendByteAndCheckACK((byte)3);
             if (AppStatus != 0)
                 return returndata;
@@ -398,8 +403,8 @@ namespace FTDI_I2C
             }
             
            
-            // All four reads pass true, so every byte, including the fourth, is ACKed before the
-            // STOP.
+            // The first three bytes are ACKed; the fourth is NACKed so the device releases SDA
+            // for the STOP.
             AppStatus = I2C_ReadByte(true);
             if (AppStatus != 0)
                 return returndata;
@@ -420,7 +425,7 @@ namespace FTDI_I2C
             datatmp = InputBuffer2[0];
             datad32val += datatmp << 16;
 
-            AppStatus = I2C_ReadByte(true);
+            AppStatus = I2C_ReadByte(false);
             if (AppStatus != 0)
                 return returndata;
             datatmp = InputBuffer2[0];
@@ -470,18 +475,38 @@ namespace FTDI_I2C
             AppStatus = I2C_SendByteAndCheckACK((byte)3);
             if (AppStatus != 0)
                 return 1;
+            if (I2C_Ack == false)
+            {
+                I2C_SetStop();
+                return 1;
+            }
 
             AppStatus = I2C_SendByteAndCheckACK(value[0]);
             if (AppStatus != 0)
                 return 1;
+            if (I2C_Ack == false)
+            {
+                I2C_SetStop();
+                return 1;
+            }
 
             AppStatus = I2C_SendByteAndCheckACK(value[1]);
             if (AppStatus != 0)
                 return 1;
+            if (I2C_Ack == false)
+            {
+                I2C_SetStop();
+                return 1;
+            }
 
             AppStatus = I2C_SendByteAndCheckACK(value[2]);
             if (AppStatus != 0)
                 return 1;
+            if (I2C_Ack == false)
+            {
+                I2C_SetStop();
+                return 1;
+            }
 
             AppStatus = I2C_SendByteAndCheckACK(value[3]);
             if (AppStatus != 0)
@@ -827,8 +852,8 @@ namespace FTDI_I2C
             bool ErrorCondition = false;
             uint ElementsToRead = 0;
 
-            // The loop ends when enough bytes have arrived or after 5000 reads that returned data.
-            // Counter advances only on polls that found data.
+            // The loop ends when enough bytes have arrived or after 5000 polls; a poll that found
+            // nothing waits 1 ms, so a device that never answers fails after about 5 s.
             while ((Index < BytesToRead) && ErrorCondition == false)
             {
                 ftStatus = myFtdiDevice.GetRxBytesAvailable(ref BytesAvailable);
@@ -848,12 +873,12 @@ namespace FTDI_I2C
                     }
                     else
                         return 1;
-                    Counter++;
-                    if (Counter == 5000)
-                        ErrorCondition = true;
-                    else
-                        Thread.Sleep(0);
                 }
+                Counter++;
+                if (Counter == 5000)
+                    ErrorCondition = true;
+                else
+                    Thread.Sleep(BytesAvailable > 0 ? 0 : 1);
             }
             NumBytesRead = Index;
             if (ErrorCondition == true)

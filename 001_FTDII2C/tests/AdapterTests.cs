@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Threading.Tasks;
 using FTDI_I2C;
 using Xunit;
 
@@ -93,6 +94,7 @@ public class AdapterTests
     {
         OpenCable("READ1").RegisterModuleWrite(96, 0xFE, new byte[] { 0x01, 0x02, 0x03, 0x84 });
         FTDI_IIC_ADAPTER other = OpenCable("READ1");
+        // The next read needs the STOP: a module ACKed past the fourth byte would hold SDA low (bit 7 of 0x01).
         Assert.Equal(new byte[] { 0x01, 0x02, 0x03, 0x84 }, other.RegisterModuleRead(96, 0xFE));
         Assert.Equal(new byte[4], other.RegisterModuleRead(80, 0xFE));
     }
@@ -103,6 +105,17 @@ public class AdapterTests
         FTDI_IIC_ADAPTER adapter = OpenCable("LOWBYTE1");
         adapter.RegisterModuleWrite(80, 0x0112, new byte[] { 9, 8, 7, 6 });
         Assert.Equal(new byte[] { 9, 8, 7, 6 }, adapter.RegisterModuleRead(80, 0x12));
+    }
+
+    [Fact]
+    public void A_cable_that_never_answers_fails_the_read_instead_of_waiting_for_ever()
+    {
+        Attach("SILENT1=C232HM-DDHSL-0", "80");
+        FTDI_IIC_ADAPTER adapter = new FTDI_IIC_ADAPTER();
+        Assert.True(adapter.ConnectCable("SILENT1")); // not initialised: the engine never replies
+        Task<byte[]> read = Task.Run(() => adapter.RegisterModuleRead(80, 0x02));
+        Assert.True(read.Wait(30000));
+        Assert.Equal(new byte[] { 1, 1, 1, 1 }, read.Result);
     }
 
     [Fact]

@@ -313,7 +313,7 @@ namespace FTD2XX_NET
                     }
                     sendIndex++;
                     byte[] value = RegisterValue(moduleAddress, register);
-                    outByte = sendIndex < 4 ? value[sendIndex] : (byte)0xFF;
+                    outByte = value[sendIndex % 4]; // while the master ACKs, the register repeats
                     DriveSda((outByte & 0x80) == 0);
                 }
             }
