@@ -443,51 +443,55 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Overrides Function GetAllConfiguration(ByRef config As tChannelConfiguration, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Console.WriteLine(cntr)
-        ' Enabled is true for any nonzero reading, not only 1.0. The same rule applies to
-        ' PID_Enabled and SensorT_implemented.
-        config.GChannels(ch_id).Enabled.value = (BAToSingle(FDC.RegisterModuleRead(port, HVONOFF), &H0) <> 0)
-        config.GChannels(ch_id).Mode.value = BAToSingle(FDC.RegisterModuleRead(port, MODE), &H0)
-        config.GChannels(ch_id).Vbias.value = BAToSingle(FDC.RegisterModuleRead(port, VBIAS), &H0)
-        config.GChannels(ch_id).Ramp.value = BAToSingle(FDC.RegisterModuleRead(port, RAMP), &H0)
-        config.GChannels(ch_id).Vmax.value = BAToSingle(FDC.RegisterModuleRead(port, MAXV), &H0)
-        config.GChannels(ch_id).Imax.value = BAToSingle(FDC.RegisterModuleRead(port, MAXI), &H0)
-        config.GChannels(ch_id).PID_Enabled.value = (BAToSingle(FDC.RegisterModuleRead(port, PID), &H0) <> 0)
+        ' The lock is released however the reads end, also when one of them throws.
+        Try
+            Console.WriteLine(cntr)
+            ' Enabled is true for any nonzero reading, not only 1.0. The same rule applies to
+            ' PID_Enabled and SensorT_implemented.
+            config.GChannels(ch_id).Enabled.value = (BAToSingle(FDC.RegisterModuleRead(port, HVONOFF), &H0) <> 0)
+            config.GChannels(ch_id).Mode.value = BAToSingle(FDC.RegisterModuleRead(port, MODE), &H0)
+            config.GChannels(ch_id).Vbias.value = BAToSingle(FDC.RegisterModuleRead(port, VBIAS), &H0)
+            config.GChannels(ch_id).Ramp.value = BAToSingle(FDC.RegisterModuleRead(port, RAMP), &H0)
+            config.GChannels(ch_id).Vmax.value = BAToSingle(FDC.RegisterModuleRead(port, MAXV), &H0)
+            config.GChannels(ch_id).Imax.value = BAToSingle(FDC.RegisterModuleRead(port, MAXI), &H0)
+            config.GChannels(ch_id).PID_Enabled.value = (BAToSingle(FDC.RegisterModuleRead(port, PID), &H0) <> 0)
 
-        config.TChannels(ch_id).Tlim.value = BAToSingle(FDC.RegisterModuleRead(port, MAXT), &H0)
-        config.TChannels(ch_id).Calib1.value = BAToSingle(FDC.RegisterModuleRead(port, CTEMPM), &H0)
-        config.TChannels(ch_id).Calib2.value = BAToSingle(FDC.RegisterModuleRead(port, CTEMPQ), &H0)
-        config.FChannels(ch_id).AlfaVout.value = BAToSingle(FDC.RegisterModuleRead(port, ALFAVOUT), &H0)
-        config.FChannels(ch_id).AlfaIout.value = BAToSingle(FDC.RegisterModuleRead(port, ALFAIOUT), &H0)
-        config.FChannels(ch_id).AlfaVRef.value = BAToSingle(FDC.RegisterModuleRead(port, ALFAVREF), &H0)
-        config.FChannels(ch_id).AlfaTRef.value = BAToSingle(FDC.RegisterModuleRead(port, ALFATREF), &H0)
-        config.CChannels(ch_id).Vref1.value = BAToSingle(FDC.RegisterModuleRead(port, VREFM2), &H0)
-        config.CChannels(ch_id).Vref2.value = BAToSingle(FDC.RegisterModuleRead(port, VREFM), &H0)
-        config.CChannels(ch_id).Vref3.value = BAToSingle(FDC.RegisterModuleRead(port, VREFQ), &H0)
-        config.CChannels(ch_id).Iref1.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTM2), &H0)
-        config.CChannels(ch_id).Iref2.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTM), &H0)
-        config.CChannels(ch_id).Iref3.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTQ), &H0)
-        config.CChannels(ch_id).V1.value = BAToSingle(FDC.RegisterModuleRead(port, VM2), &H0)
-        config.CChannels(ch_id).V2.value = BAToSingle(FDC.RegisterModuleRead(port, VM), &H0)
-        config.CChannels(ch_id).V3.value = BAToSingle(FDC.RegisterModuleRead(port, VQ), &H0)
-        config.CChannels(ch_id).Vout1.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTM2), &H0)
-        config.CChannels(ch_id).Vout2.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTM), &H0)
-        config.CChannels(ch_id).Vout3.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTQ), &H0)
+            config.TChannels(ch_id).Tlim.value = BAToSingle(FDC.RegisterModuleRead(port, MAXT), &H0)
+            config.TChannels(ch_id).Calib1.value = BAToSingle(FDC.RegisterModuleRead(port, CTEMPM), &H0)
+            config.TChannels(ch_id).Calib2.value = BAToSingle(FDC.RegisterModuleRead(port, CTEMPQ), &H0)
+            config.FChannels(ch_id).AlfaVout.value = BAToSingle(FDC.RegisterModuleRead(port, ALFAVOUT), &H0)
+            config.FChannels(ch_id).AlfaIout.value = BAToSingle(FDC.RegisterModuleRead(port, ALFAIOUT), &H0)
+            config.FChannels(ch_id).AlfaVRef.value = BAToSingle(FDC.RegisterModuleRead(port, ALFAVREF), &H0)
+            config.FChannels(ch_id).AlfaTRef.value = BAToSingle(FDC.RegisterModuleRead(port, ALFATREF), &H0)
+            config.CChannels(ch_id).Vref1.value = BAToSingle(FDC.RegisterModuleRead(port, VREFM2), &H0)
+            config.CChannels(ch_id).Vref2.value = BAToSingle(FDC.RegisterModuleRead(port, VREFM), &H0)
+            config.CChannels(ch_id).Vref3.value = BAToSingle(FDC.RegisterModuleRead(port, VREFQ), &H0)
+            config.CChannels(ch_id).Iref1.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTM2), &H0)
+            config.CChannels(ch_id).Iref2.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTM), &H0)
+            config.CChannels(ch_id).Iref3.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTQ), &H0)
+            config.CChannels(ch_id).V1.value = BAToSingle(FDC.RegisterModuleRead(port, VM2), &H0)
+            config.CChannels(ch_id).V2.value = BAToSingle(FDC.RegisterModuleRead(port, VM), &H0)
+            config.CChannels(ch_id).V3.value = BAToSingle(FDC.RegisterModuleRead(port, VQ), &H0)
+            config.CChannels(ch_id).Vout1.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTM2), &H0)
+            config.CChannels(ch_id).Vout2.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTM), &H0)
+            config.CChannels(ch_id).Vout3.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTQ), &H0)
 
-        config.TChannels(ch_id).SiPMTempCoeff.value = BAToSingle(FDC.RegisterModuleRead(port, SIPMTCOEF), &H0)
-        ' mode receives the raw LUT register value.
-        config.TChannels(ch_id).mode.value = BAToSingle(FDC.RegisterModuleRead(port, LUT), &H0)
-        config.TChannels(ch_id).SensorT_implemented.value = (BAToSingle(FDC.RegisterModuleRead(port, TSensor), &H0) <> 0)
-        ' These three flags are fixed here rather than read from the module.
-        config.TChannels(ch_id).Peltier_implemented.value = False
-        config.TChannels(ch_id).MaxT_implemented.value = True
-        config.TChannels(ch_id).LUT_implemented.value = False
-        ' Same SN gate as SetFullConfiguration. SN is not read in this method, so it must already
-        ' be in config.
-        If (config.GChannels(ch_id).SN > 714) Then
-            config.GChannels(ch_id).CurrentMode.value = BAToSingle(FDC.RegisterModuleRead(port, CurrentMode), &H0)
-        End If
-        mymtx.ReleaseMutex()
+            config.TChannels(ch_id).SiPMTempCoeff.value = BAToSingle(FDC.RegisterModuleRead(port, SIPMTCOEF), &H0)
+            ' mode receives the raw LUT register value.
+            config.TChannels(ch_id).mode.value = BAToSingle(FDC.RegisterModuleRead(port, LUT), &H0)
+            config.TChannels(ch_id).SensorT_implemented.value = (BAToSingle(FDC.RegisterModuleRead(port, TSensor), &H0) <> 0)
+            ' These three flags are fixed here rather than read from the module.
+            config.TChannels(ch_id).Peltier_implemented.value = False
+            config.TChannels(ch_id).MaxT_implemented.value = True
+            config.TChannels(ch_id).LUT_implemented.value = False
+            ' Same SN gate as SetFullConfiguration. SN is not read in this method, so it must already
+            ' be in config.
+            If (config.GChannels(ch_id).SN > 714) Then
+                config.GChannels(ch_id).CurrentMode.value = BAToSingle(FDC.RegisterModuleRead(port, CurrentMode), &H0)
+            End If
+        Finally
+            mymtx.ReleaseMutex()
+        End Try
         Return config
 
     End Function

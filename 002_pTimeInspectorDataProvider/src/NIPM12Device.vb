@@ -104,10 +104,10 @@ Public Class NIPM12Device
                 System.Threading.Thread.Sleep(1000)
             Catch ex As Exception
                 ' Any failure to open is reported as the port being already open. The function
-                ' still returns True, but connection_mode keeps its old value, so the read and
-                ' write helpers take the CONNECTION_NONE path.
+                ' returns False, and connection_mode keeps its old value, so the read and write
+                ' helpers take the CONNECTION_NONE path.
                 MsgBox("The " + port_name + " port is already open.")
-                ConnectDevice = True
+                ConnectDevice = False
                 Exit Function
             End Try
             mymtx.WaitOne()
@@ -178,7 +178,13 @@ Public Class NIPM12Device
                     ' into a dot. For example, 56,5 is sent as 56.5. The reply line is read and
                     ' discarded.
                     comport.WriteLine("AT+SET," + address.ToString + "," + value.ToString.Replace(",", "."))
-                    Dim temp As String = comport.ReadLine()
+                    Try
+                        Dim temp As String = comport.ReadLine()
+                    Catch ex As Exception
+                        comport.ReadTimeout = timeout
+                        mymtx.ReleaseMutex()
+                        Throw New Exception("Timeout")
+                    End Try
 
                 Else
 
@@ -207,7 +213,14 @@ Public Class NIPM12Device
                     ' request.
                     comport.ReadExisting()
                     comport.WriteLine("AT+GET," + address.ToString)
-                    Dim temp As String = comport.ReadLine()
+                    Dim temp As String
+                    Try
+                        temp = comport.ReadLine()
+                    Catch ex As Exception
+                        comport.ReadTimeout = timeout
+                        mymtx.ReleaseMutex()
+                        Throw New Exception("Timeout")
+                    End Try
                     ' A reply "OK=27.5" becomes 27.5. Anything that does not parse, including an
                     ' error line, yields 0.
                     Dim toconvert As String = Replace(temp, "OK=", "")
@@ -247,8 +260,9 @@ Public Class NIPM12Device
                     Try
                         Dim temp As String = comport.ReadLine()
                     Catch ex As Exception
-                        ' The normal release at the end is skipped by the Throw, so the mutex is
-                        ' released here first.
+                        ' The normal restore and release at the end are skipped by the Throw, so
+                        ' they are done here first.
+                        comport.ReadTimeout = timeout
                         mymtx.ReleaseMutex()
                         Throw New Exception("Timeout")
                     End Try
@@ -275,7 +289,13 @@ Public Class NIPM12Device
             Dim temp = value.ToString("0.00000000000000", invC)
             comport.WriteLine("AT+SET," + address.ToString + "," + temp)
 
-            comport.ReadLine()
+            Try
+                comport.ReadLine()
+            Catch ex As Exception
+                comport.ReadTimeout = timeout
+                mymtx.ReleaseMutex()
+                Throw New Exception("Timeout")
+            End Try
         Else
 
         End If
@@ -305,6 +325,7 @@ Public Class NIPM12Device
                     Try
                         temp = comport.ReadLine()
                     Catch ex As Exception
+                        comport.ReadTimeout = timeout
                         mymtx.ReleaseMutex()
                         Throw New Exception("Timeout")
                     End Try
@@ -519,7 +540,11 @@ Public Class NIPM12Device
     ''' nested WaitOne is paired with its own ReleaseMutex.
     ''' </summary>
     Public Overrides Function GetAllConfiguration(ByRef config As NIpTimeInspectorDataProvider.tChannelConfiguration, ByVal port As Integer, ByVal ch_id As Integer, ByVal phy_id As Integer)
+        Dim timeout As Integer
         mymtx.WaitOne()
+        ' The reply gets 2000 ms, as a write acknowledgement does.
+        timeout = comport.ReadTimeout
+        comport.ReadTimeout = 2000
 
         Select Case connection_mode
             Case ConnectMode.CONNECTION_NONE
@@ -599,6 +624,7 @@ Public Class NIPM12Device
                                 config.GChannels(ch_id).CurrentMode.value = GetCurrentMode()
                             End If
 
+                            comport.ReadTimeout = timeout
                             mymtx.ReleaseMutex()
                             GetAllConfiguration = (config)
                             Exit Function
@@ -613,6 +639,7 @@ Public Class NIPM12Device
                 Exit Select
 
         End Select
+        comport.ReadTimeout = timeout
         mymtx.ReleaseMutex()
     End Function
 
@@ -640,6 +667,7 @@ Public Class NIPM12Device
                     Try
                         temp = comport.ReadLine()
                     Catch ex As Exception
+                        comport.ReadTimeout = timeout
                         mymtx.ReleaseMutex()
                         Throw New Exception("Timeout")
                     End Try
@@ -710,18 +738,21 @@ Public Class NIPM12Device
                     Try
                         temp = comport.ReadLine()
                     Catch ex As Exception
+                        comport.ReadTimeout = timeout
                         mymtx.ReleaseMutex()
                         ProbeConnection = False
 
                         Exit Function
                     End Try
 
+                    comport.ReadTimeout = timeout
                     mymtx.ReleaseMutex()
                     ProbeConnection = True
                     Exit Function
 
                 Else
 
+                    comport.ReadTimeout = timeout
                     mymtx.ReleaseMutex()
                     ProbeConnection = False
                     Exit Function

@@ -686,8 +686,8 @@ Public Class NIpTimeInspectorDataProvider
 
     Public Function ConnectVritualChannels(connected_ch As List(Of String)) As List(Of Channel)
         ' The counter starts at zero on every call, so ids and names restart at CH1 each time,
-        ' even when earlier calls already added channels with those names. No return value is set,
-        ' so callers receive Nothing.
+        ' even when earlier calls already added channels with those names. Returns the running
+        ' channels, as EnumerateConnectedChannels does.
         Dim counter As Integer = 0
 
         For Each c In connected_ch
@@ -713,6 +713,7 @@ Public Class NIpTimeInspectorDataProvider
                 End If
             Next
         Next
+        Return (ConnectedVirtualChannels)
 
     End Function
 
@@ -838,26 +839,27 @@ Public Class NIpTimeInspectorDataProvider
             ' closes the file.
             If enable Then
                 For Each x In UDATA.Channels
-                    ' Values follow the header's column order for each channel but are separated
-                    ' by spaces, not commas. The first value is read from the device at write
+                    ' Values follow the header's column order for each channel, separated by
+                    ' commas as the header is. The first value is read from the device at write
                     ' time, so it is a separate reading from the UDATA values. Rows line up with
                     ' the header only while the channel list matches the one passed to Start.
                     IO.File.AppendAllText(FileN,
-                                        x.device.PHY.GetBiasVoltageData(x.port.ToString(), x.ch_phy_id, x.ch_phy_id) & " " &
-                                        x.VoltageData(0) & " " &
-                                        x.HVOnOffData(0) & " " &
-                                        x.SetPointData(0) & " " &
-                                        x.CurrentData(0) & " " &
-                                        x.ReferenceVData(0) & " " &
-                                        x.TemperatureData(0) & " " &
-                                        x.ComplIData(0) & " " &
-                                        x.ComplVData(0) & " " &
-                                        x.TemperatureControllerData(0) & " ")
+                                        x.device.PHY.GetBiasVoltageData(x.port.ToString(), x.ch_phy_id, x.ch_phy_id) & ", " &
+                                        x.VoltageData(0) & ", " &
+                                        x.HVOnOffData(0) & ", " &
+                                        x.SetPointData(0) & ", " &
+                                        x.CurrentData(0) & ", " &
+                                        x.ReferenceVData(0) & ", " &
+                                        x.TemperatureData(0) & ", " &
+                                        x.ComplIData(0) & ", " &
+                                        x.ComplVData(0) & ", " &
+                                        x.TemperatureControllerData(0) & ", ")
 
                 Next
-                ' Millisecond is not zero-padded, so 5 ms writes ".5" and 50 ms writes ".50".
+                ' One clock reading, its milliseconds padded to three digits (5 ms writes ".005").
                 ' Now.ToString follows the current culture.
-                IO.File.AppendAllText(FileN, Now.ToString & "." & Now.Millisecond & vbCrLf)
+                Dim stamp As Date = Now
+                IO.File.AppendAllText(FileN, stamp.ToString & "." & stamp.Millisecond.ToString("000") & vbCrLf)
             End If
         End Sub
         Public Sub StopData()
@@ -1124,14 +1126,17 @@ Public Class NIpTimeInspectorDataProvider
         UDATA = New UiDATA(EnumerateConnectedChannels, UiDATA.tDataContainer.CURRENT, 1, 1)
 
         UDATA.CleanupData()
+        ' A channel whose reading fails stays in unread and is left out of this tick's data.
+        Dim unread As New List(Of UiDATA.ChannelData)(UDATA.Channels)
 
         For Each c In UDATA.Channels
 
             Try
 
                 c = c.device.PHY.GetAllStatus(c)
+                c.HVOnOffData(multi) = c.device.PHY.GetHVOnOffData(c)
+                unread.Remove(c)
             Catch ex As Exception
-                _timerData.Enabled = True
                 If ex.Message = "Timeout" Then
                     ' Remove channels from device.
                     Dim fullpaths As New List(Of String)
@@ -1142,13 +1147,12 @@ Public Class NIpTimeInspectorDataProvider
                     Me.EnumerateConnectedChannels()
                 End If
             End Try
-            ' Runs even after a failure in the Try above, on the same c.
-            c.HVOnOffData(multi) = c.device.PHY.GetHVOnOffData(c)
         Next
+        UDATA.Channels = UDATA.Channels.Except(unread).ToArray()
 
-        ' With no channels the array is empty and the loop above does nothing. Neither the
-        ' recorder nor subscribers hear from such a tick.
-        If EnumerateConnectedChannels.Count > 0 Then
+        ' With no channels, or none read, the array is empty. Neither the recorder nor
+        ' subscribers hear from such a tick.
+        If UDATA.Channels.Length > 0 Then
             RecorderData.PostDate(UDATA)
             ' System.Timers.Timer raises Elapsed on a thread-pool thread, so this event does not
             ' arrive on the caller's thread. UI handlers must marshal before touching controls.

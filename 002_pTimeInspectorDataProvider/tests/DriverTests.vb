@@ -239,6 +239,31 @@ Public Class DriverTests
     End Sub
 
     <Fact>
+    Public Sub A_serial_module_that_does_not_answer_leaves_the_port_to_other_threads()
+        Using rig As New ModuleRig("serial", "--no-firmware")
+            Dim serial = CType(rig.PHY, NIPM12Device)
+            ' Each unanswered command fails on this thread; the port must then be free for another.
+            Dim unanswered As Action() = {Sub() serial.GetTSensor(), Sub() serial.SetBias(57, 0, 0, 0), Sub() serial.SetADCCalibrationCoefficient(0.00003D, 1, 0)}
+            For Each request In unanswered
+                Assert.Equal("Timeout", Assert.Throws(Of Exception)(request).Message)
+                Assert.True(Task.Run(Function() serial.ProbeConnection()).Wait(5000))
+            Next
+            Dim config As New tChannelConfiguration(rig.Channels())
+            Assert.True(Task.Run(Function() serial.GetAllConfiguration(config, 0, 0, 0)).Wait(5000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_failed_I2C_configuration_read_leaves_the_module_to_other_threads()
+        Using rig As New ModuleRig("i2c")
+            ' A configuration made before any channel runs has no entry 0.
+            Dim empty As New tChannelConfiguration(New List(Of Channel))
+            Assert.ThrowsAny(Of ArgumentException)(Function() rig.PHY.GetAllConfiguration(empty, rig.Port, 0, 0))
+            Assert.True(Task.Run(Function() rig.PHY.GetBiasVoltageData(rig.Port, 0, 0)).Wait(5000))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EthPM_Multichannel_keeps_its_channels_apart_and_needs_LAN()
         Using rig As New ModuleRig("lan")
             Dim config As New tChannelConfiguration(rig.Channels())

@@ -116,11 +116,12 @@ Public Class ModuleRig
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        PHY.DisconnectDevice()
+        ' The module goes first, so that a read still waiting on it ends.
         If socat IsNot Nothing Then
             socat.Kill()
             socat.WaitForExit()
         End If
+        PHY.DisconnectDevice()
         If link IsNot Nothing Then
             File.Delete(link)
         End If

@@ -128,6 +128,20 @@ Public Class ProviderTests
     End Sub
 
     <Fact>
+    Public Sub A_channel_that_cannot_be_read_is_left_out_and_the_others_are_polled()
+        Dim provider = NewProvider()
+        ' A serial module whose port was never opened: its reading fails on every poll.
+        provider.EnumerateHardware("PM12", pTI_DeviceModel._DEVICE_PMI_1_CHANNEL, "PM12", "/dev/ttyNONE", "", 0, 1)
+        provider.ConnectDevice(provider.ListHardware()(0))
+        provider.ConnectVritualChannels(New List(Of String) From {"/dev/ttyNONE\\CH0"})
+        Dim i2c = ConnectI2C(provider)
+        Dim data = NextData(provider)
+        Assert.NotNull(data)
+        Assert.Equal({i2c.channels(0).fullPath}, data.Channels.Select(Function(c) c.fullpath))
+        Assert.Equal(56.25, data.Channels(0).VoltageData(0))
+    End Sub
+
+    <Fact>
     Public Sub AcquisitionStart_runs_with_running_channels_only()
         Dim provider = NewProvider()
         Dim changes As New List(Of tAcquisitionStatus)
@@ -156,7 +170,8 @@ Public Class ProviderTests
         Assert.NotNull(NextData(provider))
         Dim lines = IO.File.ReadAllLines(file)
         Assert.Equal(2, lines.Length)
-        Assert.StartsWith("55.5 56.25 1 ", lines(1))
+        Assert.StartsWith("55.5, 56.25, 1, ", lines(1))
+        Assert.Equal(lines(0).Split(","c).Length, lines(1).Split(","c).Length)
     End Sub
 
     <Fact>
