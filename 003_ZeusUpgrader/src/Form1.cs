@@ -132,13 +132,15 @@ namespace ZeusUpgrader
                             {
                                 MessageBox.Show("Success!");
                             }
+                            // Released, so that the next Start can connect again.
+                            comport.Close();
                         }
                     }
                 }
                 else
                 {
                     // SaveEepromParameters returns false when the user cancels the recovery prompt
-                    // or the recovery file fails to load.
+                    // or its file dialog, or the recovery file fails to load.
                     Application.Exit();
                 }
             }
@@ -295,7 +297,7 @@ namespace ZeusUpgrader
                     {
                         RecoveryFilePath_ = fd.FileName;
 
-                        using (var sr = new StreamReader(fd.FileName, Encoding.UTF8, true, 1))
+                        using (var sr = new StreamReader(myStream, Encoding.UTF8, true, 1))
                         {  // Use StreamReader instead of system File.ReadAllLines(), pending out of memory issue
                             int NParameter = 0; // Parameters count                                                              
                             // Slot 90 is parsed as an integer and every other slot as a decimal,
@@ -323,6 +325,10 @@ namespace ZeusUpgrader
                     MessageBox.Show("Error: Could not read file from disk. Original error: " + ex.Message);
                     return false;
                 }
+            }
+            else
+            {
+                return false;
             }
 
             return true;
@@ -626,7 +632,7 @@ namespace ZeusUpgrader
                     WriteDecimal(i, Convert.ToDecimal(RegistersValues[i]));                    
                 }
                 
-                for (int i = (51 + 14); i < (51 + 20); i++) // Integer board configuration parameters
+                for (int i = (51 + 14); i <= (51 + 20); i++) // Integer board configuration parameters
                 {                    
                     WriteInt(i, Convert.ToInt32(RegistersValues[i]));
                 }

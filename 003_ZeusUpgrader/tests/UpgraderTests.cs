@@ -117,6 +117,7 @@ public class UpgraderTests : IDisposable
             Assert.Equal("56.5", saved[2]);
             Assert.Equal("-0.5", saved[9]);
             Assert.Equal("80", saved[40]);
+            Assert.Equal("3", saved[71]);
             Assert.Equal("0", saved[39]);
             Assert.Equal("12", saved[251]);
             Assert.Equal("2", saved[253]);
@@ -124,6 +125,10 @@ public class UpgraderTests : IDisposable
             Assert.False(saved.ContainsKey(252));
             // Above serial number 714 decimals travel in units of 1/10000: 0.00002 is lost.
             Assert.Equal("0", saved[20]);
+
+            // The port was released: the same window upgrades the module again.
+            Upgrade(window, module.Port, HexFile(Firmware));
+            Assert.Equal(new[] { "Success!", "Success!" }, window.Messages);
         }
     }
 
@@ -163,6 +168,21 @@ public class UpgraderTests : IDisposable
             Assert.Equal("57.25", saved[2]);
             Assert.Equal("12", saved[251]);
             Assert.Equal("800", saved[254]);
+        }
+    }
+
+    [Fact]
+    public void Cancelling_the_recovery_file_dialog_flashes_and_writes_nothing()
+    {
+        using (SerialModule module = new SerialModule("/dev/ttyUSB78", ModuleRegisters(800), "--no-firmware"))
+        using (Window window = new Window { FileToChoose = "" })
+        {
+            string before = File.ReadAllText(module.RegisterFile);
+            Upgrade(window, module.Port, HexFile(Firmware));
+            Assert.True(window.Messages.Count == 1, string.Join(" | ", window.Messages));
+            Assert.StartsWith("The module does not respond.", window.Messages[0]);
+            Assert.False(File.Exists(module.ImageFile));
+            Assert.Equal(before, File.ReadAllText(module.RegisterFile));
         }
     }
 

@@ -11,7 +11,7 @@ using Xunit;
 // Runs ZeusUpgrader's Form1 as the program does, on its own STA thread (DISPLAY must name an X
 // server), and answers its dialogs from a UI timer as a user would: a message box's text is kept
 // and its MessageBoxButton clicked; a file dialog gets FileToChoose typed as its file name and
-// Open clicked.
+// Open clicked, or Cancel when FileToChoose is empty.
 public sealed class Window : IDisposable
 {
     public readonly List<string> Messages = new List<string>();
@@ -48,6 +48,8 @@ public sealed class Window : IDisposable
                     Messages.Add((string)dialog.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(dialog));
                 Button(dialog, MessageBoxButton).PerformClick();
             }
+            else if (dialog.Text == "Open" && FileToChoose == "")
+                Button(dialog, "Cancel").PerformClick();
             else if (dialog.Text == "Open" && FileToChoose != null)
             {
                 dialog.Controls.OfType<ComboBox>().First(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = FileToChoose;
