@@ -853,7 +853,7 @@ namespace FTDI_I2C
             uint ElementsToRead = 0;
 
             // The loop ends when enough bytes have arrived or after 5000 polls; a poll that found
-            // nothing waits 1 ms, so a device that never answers fails after about 5 s.
+            // nothing waits at least 1 ms, so a device that never answers fails after 5 s or more.
             while ((Index < BytesToRead) && ErrorCondition == false)
             {
                 ftStatus = myFtdiDevice.GetRxBytesAvailable(ref BytesAvailable);
