@@ -237,7 +237,7 @@ namespace FTDI_I2C
         public byte Initialization()
         {
             byte GPPD = 0;
-            byte GPDDIRy = 0;
+            byte GPPDDIR = 0;
 
             //=============================================
             //COMMUNICATION SETTING WITH FT2232(HL)
@@ -270,7 +270,7 @@ namespace FTDI_I2C
             // Send an invalid command (xAA) and check for the echo (xFA and xAA)
             NumBytesToSend = 0;            /* Clear output buffer */
 
-            MPSSEbuffer[NumBytesToSend++] = (byte)'\xAA'; //add xAA
+            MPSSEbuffer[NumBytesToSend++] = 0xAA; //add xAA
 
             I2C_Status = Send_Data(NumBytesToSend);
             if (I2C_Status != 0)
@@ -290,7 +290,7 @@ namespace FTDI_I2C
             NumBytesToSend = 0;			/* Clear output buffer */
             // A second, different bad command shows the echo follows the byte just sent and is not
             // leftover data.
-            MPSSEbuffer[NumBytesToSend++] = (byte)'\xAB';		/* Add BAD command AB */
+            MPSSEbuffer[NumBytesToSend++] = 0xAB;		/* Add BAD command AB */
             I2C_Status = Send_Data(NumBytesToSend);
             if (I2C_Status != 0)
                 return 1;
@@ -326,13 +326,13 @@ namespace FTDI_I2C
             //Output port set-up
             GPPD = (byte)(I2C_Data_SDAhi_SCLhi | (GPIO_Low_Dat & 0xF8));   //SDA and SCL output are high and direction register passed to direction
             // Bits 3..7 come from GPIO_Low_Dat and GPIO_Low_Dir. Both are 0 throughout this class,
-            // so those pins end up as inputs. Here GPPD = 0x03 and GPDDIRy = 0x03.
-            GPDDIRy = (byte)(I2C_Dir_SDAout_SCLout | (GPIO_Low_Dir & 0xF8));
+            // so those pins end up as inputs. Here GPPD = 0x03 and GPPDDIR = 0x03.
+            GPPDDIR = (byte)(I2C_Dir_SDAout_SCLout | (GPIO_Low_Dir & 0xF8));
 
             MPSSEbuffer[NumBytesToSend++] = 0x80;
             MPSSEbuffer[NumBytesToSend++] = GPPD;          // SDAhi and SCLhi      
             // This leaves the bus idle, with SDA and SCL both high, before the first START.
-            MPSSEbuffer[NumBytesToSend++] = GPDDIRy;
+            MPSSEbuffer[NumBytesToSend++] = GPPDDIR;
 
             I2C_Status = Send_Data(NumBytesToSend);
             if (I2C_Status != 0)
@@ -349,11 +349,11 @@ namespace FTDI_I2C
         /// </summary>
         public byte[] RegisterModuleRead(uint i2caddress, ushort module_reg)
         {
-            int datatmp,datad32val;
+            int datad32val;
             // Every failure path returns this array of four 1 bytes.
             byte[] returndata = { 1, 1, 1 ,1};
 
-            /* I2C structure read sequence */
+            /* I2C read sequence */
             AppStatus = I2C_SetStart();
             if (AppStatus != 0)
                 return returndata;
@@ -377,7 +377,7 @@ namespace FTDI_I2C
                 I2C_SetStop();
                 return returndata;
             }
-            AppStatus = I2C_SendByteAndCheckACK((byte)3);
+            AppStatus = I2C_SendByteAndCheckACK(3);
             if (AppStatus != 0)
                 return returndata;
             if (I2C_Ack == false)
@@ -408,30 +408,26 @@ namespace FTDI_I2C
             AppStatus = I2C_ReadByte(true);
             if (AppStatus != 0)
                 return returndata;
-            datatmp = InputBuffer2[0];
             // The first byte received is the least significant. Bytes 0x01, 0x02, 0x03, 0x04 give
             // 0x04030201.
-            datad32val = datatmp;
+            datad32val = InputBuffer2[0];
 
             AppStatus = I2C_ReadByte(true);
             if (AppStatus != 0)
                 return returndata;
-            datatmp = InputBuffer2[0];
-            datad32val += datatmp<<8;
+            datad32val += InputBuffer2[0] << 8;
 
             AppStatus = I2C_ReadByte(true);
             if (AppStatus != 0)
                 return returndata;
-            datatmp = InputBuffer2[0];
-            datad32val += datatmp << 16;
+            datad32val += InputBuffer2[0] << 16;
 
             AppStatus = I2C_ReadByte(false);
             if (AppStatus != 0)
                 return returndata;
-            datatmp = InputBuffer2[0];
             // If the fourth byte is 0x80 or more, the int goes negative. Its four bytes are
             // unchanged.
-            datad32val += datatmp << 24;
+            datad32val += InputBuffer2[0] << 24;
 
             AppStatus = I2C_SetStop();
             if (AppStatus != 0)
@@ -439,9 +435,7 @@ namespace FTDI_I2C
 
             // GetBytes uses machine byte order. On little-endian hosts, the array matches the
             // order the bytes were read from the bus.
-            byte[] intBytes = BitConverter.GetBytes(datad32val);
-            
-            return intBytes;
+            return BitConverter.GetBytes(datad32val);
         }
         /// <summary>
         /// value must hold at least 4 bytes, or an IndexOutOfRangeException escapes. value[0] is
@@ -449,7 +443,7 @@ namespace FTDI_I2C
         /// </summary>
         public byte RegisterModuleWrite(uint i2caddress, ushort module_reg, byte[] value)
         {
-            /* I2C article write sequence */
+            /* I2C write sequence */
             AppStatus = I2C_SetStart();
             if (AppStatus != 0)
                 return 1;
@@ -472,7 +466,7 @@ namespace FTDI_I2C
                 return 1;
             }
                 
-            AppStatus = I2C_SendByteAndCheckACK((byte)3);
+            AppStatus = I2C_SendByteAndCheckACK(3);
             if (AppStatus != 0)
                 return 1;
             if (I2C_Ack == false)
@@ -606,7 +600,7 @@ namespace FTDI_I2C
             // The length 0x0000 means one byte, because MPSSE lengths are the count minus one.
             MPSSEbuffer[NumBytesToSend++] = 0x00;
             MPSSEbuffer[NumBytesToSend++] = 0x00;
-            MPSSEbuffer[NumBytesToSend++] = (byte)(Address);
+            MPSSEbuffer[NumBytesToSend++] = Address;
 
             /* Get an Ack bit from the I2C EEPROM */
             GPPD = (byte)(I2C_Data_SDAhi_SCLlo | (GPIO_Low_Dat & 0xF8));
@@ -660,7 +654,7 @@ namespace FTDI_I2C
             MPSSEbuffer[NumBytesToSend++] = MSB_FALLING_EDGE_CLOCK_BYTE_OUT;		// Clock data byte out on -ve Clock Edge MSB first
             MPSSEbuffer[NumBytesToSend++] = 0x00;
             MPSSEbuffer[NumBytesToSend++] = 0x00;
-            MPSSEbuffer[NumBytesToSend++] = (byte)(DataByteToSend);
+            MPSSEbuffer[NumBytesToSend++] = DataByteToSend;
 
             /* Get an Ack bit from the I2C EEPROM */
             GPPD = (byte)(I2C_Data_SDAhi_SCLlo  | (GPIO_Low_Dat & 0xF8));
