@@ -94,8 +94,7 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Function GetBytesSingle(ByVal argument As Single) As Byte()
 
-        Dim tgb = BitConverter.GetBytes(argument)
-        Return tgb
+        Return BitConverter.GetBytes(argument)
 
     End Function
 
@@ -105,8 +104,7 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Function BAToSingle(bytes As Byte(), index As Integer) As Single
 
-        Dim out As Single = BitConverter.ToSingle(bytes, index)
-        Return out
+        Return BitConverter.ToSingle(bytes, index)
 
     End Function
 
@@ -141,31 +139,31 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Overrides Sub CheckDevice(port As Integer)
         mymtx.WaitOne()
-        Dim T = FDC.RegisterModuleRead(port, &H52)
-        Dim IS2 = BAToSingle(T, &H0)
+        Dim GNFastBytes = FDC.RegisterModuleRead(port, &H52)
+        Dim GNFast = BAToSingle(GNFastBytes, &H0)
         mymtx.ReleaseMutex()
 
         ' Each read takes the lock separately, so another thread's access can fall between them.
         ' The write-back holds the lock for all four writes.
         mymtx.WaitOne()
-        Dim G = FDC.RegisterModuleRead(port, &H53)
-        Dim IS1 = BAToSingle(G, &H0)
+        Dim GNSlowBytes = FDC.RegisterModuleRead(port, &H53)
+        Dim GNSlow = BAToSingle(GNSlowBytes, &H0)
         mymtx.ReleaseMutex()
 
         mymtx.WaitOne()
-        Dim H = FDC.RegisterModuleRead(port, &H54)
-        Dim IS0 = BAToSingle(H, &H0)
+        Dim TrBytes = FDC.RegisterModuleRead(port, &H54)
+        Dim Tr = BAToSingle(TrBytes, &H0)
         mymtx.ReleaseMutex()
 
 
         ' After one rotation 0x52 holds a value below 1, so the test fails on the next call and
         ' the rotation is not repeated. For example, 2.5, 50, 0.3 become 0.3, 2.5, 50. A NaN in
         ' any register fails the test and nothing is written.
-        If (IS2 > 1.0F) And (IS1 < 100.0F) And (IS0 > 0.0F) And (IS0 < 1.0F) Then
+        If (GNFast > 1.0F) And (GNSlow < 100.0F) And (Tr > 0.0F) And (Tr < 1.0F) Then
             mymtx.WaitOne()
-            FDC.RegisterModuleWrite(port, &H52, H)
-            FDC.RegisterModuleWrite(port, &H53, T)
-            FDC.RegisterModuleWrite(port, &H54, G)
+            FDC.RegisterModuleWrite(port, &H52, TrBytes)
+            FDC.RegisterModuleWrite(port, &H53, GNFastBytes)
+            FDC.RegisterModuleWrite(port, &H54, GNSlowBytes)
             ' Commits the rotated values to EEPROM inside the same locked block.
             FDC.RegisterModuleWrite(port, SAVE, GetBytesSingle(1))
             mymtx.ReleaseMutex()
@@ -299,8 +297,7 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Overrides Function SetMode(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, MODE, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, MODE, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -308,8 +305,7 @@ Public Class FTDI_I2C_Device
     End Function
     Public Overrides Function SetBias(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, VBIAS, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, VBIAS, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -318,8 +314,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetVCompl(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, MAXV, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, MAXV, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -328,8 +323,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetICompl(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, MAXI, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, MAXI, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -338,8 +332,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetTCompl(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, MAXT, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, MAXT, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -348,8 +341,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetSiPMTC(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, SIPMTCOEF, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, SIPMTCOEF, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -358,8 +350,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetLUT_addr(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_addr, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_addr, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -368,8 +359,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetLUT_T(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_T, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_T, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -378,8 +368,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetLUT_V(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_V, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_V, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -388,8 +377,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Function SetLUT_n(v As Double, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_n, b)
+        Dim outb As Byte = FDC.RegisterModuleWrite(port, LUT_n, GetBytesSingle(v))
         mymtx.ReleaseMutex()
 
         Return outb
@@ -398,9 +386,7 @@ Public Class FTDI_I2C_Device
 
     Public Overrides Sub SetToZero(v As Double, port As Integer, ch_id As Integer, phy_id As Integer)
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-
-        FDC.RegisterModuleWrite(port, IZero, b)
+        FDC.RegisterModuleWrite(port, IZero, GetBytesSingle(v))
 
         mymtx.ReleaseMutex()
 
@@ -412,9 +398,7 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Overrides Sub SetHVONOFF(v As Integer, port As Integer, ch_id As Integer, phy_id As Integer)
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-
-        FDC.RegisterModuleWrite(port, HVONOFF, b)
+        FDC.RegisterModuleWrite(port, HVONOFF, GetBytesSingle(v))
 
         mymtx.ReleaseMutex()
 
@@ -423,9 +407,7 @@ Public Class FTDI_I2C_Device
     Public Overrides Sub SetI2CBaseAddr(v As Integer, port As Integer, ch_id As Integer, phy_id As Integer)
 
         mymtx.WaitOne()
-        Dim b As Byte() = GetBytesSingle(v)
-
-        FDC.RegisterModuleWrite(port, I2Caddress, b)
+        FDC.RegisterModuleWrite(port, I2Caddress, GetBytesSingle(v))
 
         mymtx.ReleaseMutex()
     End Sub
@@ -596,8 +578,7 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Overrides Sub SaveOnEeprom(port As Integer, ch_id As Integer, phy_id As Integer)
         mymtx.WaitOne()
-        Dim a = GetBytesSingle(1)
-        FDC.RegisterModuleWrite(port, SAVE, a)
+        FDC.RegisterModuleWrite(port, SAVE, GetBytesSingle(1))
 
         mymtx.ReleaseMutex()
     End Sub
@@ -607,8 +588,7 @@ Public Class FTDI_I2C_Device
     ''' </summary>
     Public Overrides Sub EmergencyStop(port As Integer, ch_id As Integer, phy_id As Integer)
         mymtx.WaitOne()
-        Dim a = GetBytesSingle(0)
-        FDC.RegisterModuleWrite(port, ES, a)
+        FDC.RegisterModuleWrite(port, ES, GetBytesSingle(0))
 
         mymtx.ReleaseMutex()
     End Sub
@@ -666,43 +646,18 @@ Public Class FTDI_I2C_Device
     Public Overrides Function ReadCalibration(ByRef config As tChannelConfiguration, port As Integer, ch_id As Integer, phy_id As Integer) As Object
         mymtx.WaitOne()
 
-        Dim v0 As Double
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VREFM2), &H0)
-
-        config.CChannels(ch_id).Vref1.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VREFM), &H0)
-
-        config.CChannels(ch_id).Vref2.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VREFQ), &H0)
-
-        config.CChannels(ch_id).Vref3.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, IOUTM2), &H0)
-
-        config.CChannels(ch_id).Iref1.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, IOUTM), &H0)
-
-        config.CChannels(ch_id).Iref2.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, IOUTQ), &H0)
-
-        config.CChannels(ch_id).Iref3.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VM2), &H0)
-
-        config.CChannels(ch_id).V1.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VM), &H0)
-
-        config.CChannels(ch_id).V2.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VQ), &H0)
-
-        config.CChannels(ch_id).V3.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VOUTM2), &H0)
-
-        config.CChannels(ch_id).Vout1.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VOUTM), &H0)
-
-        config.CChannels(ch_id).Vout2.value = v0
-        v0 = BAToSingle(FDC.RegisterModuleRead(port, VOUTQ), &H0)
-
-        config.CChannels(ch_id).Vout3.value = v0
+        config.CChannels(ch_id).Vref1.value = BAToSingle(FDC.RegisterModuleRead(port, VREFM2), &H0)
+        config.CChannels(ch_id).Vref2.value = BAToSingle(FDC.RegisterModuleRead(port, VREFM), &H0)
+        config.CChannels(ch_id).Vref3.value = BAToSingle(FDC.RegisterModuleRead(port, VREFQ), &H0)
+        config.CChannels(ch_id).Iref1.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTM2), &H0)
+        config.CChannels(ch_id).Iref2.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTM), &H0)
+        config.CChannels(ch_id).Iref3.value = BAToSingle(FDC.RegisterModuleRead(port, IOUTQ), &H0)
+        config.CChannels(ch_id).V1.value = BAToSingle(FDC.RegisterModuleRead(port, VM2), &H0)
+        config.CChannels(ch_id).V2.value = BAToSingle(FDC.RegisterModuleRead(port, VM), &H0)
+        config.CChannels(ch_id).V3.value = BAToSingle(FDC.RegisterModuleRead(port, VQ), &H0)
+        config.CChannels(ch_id).Vout1.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTM2), &H0)
+        config.CChannels(ch_id).Vout2.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTM), &H0)
+        config.CChannels(ch_id).Vout3.value = BAToSingle(FDC.RegisterModuleRead(port, VOUTQ), &H0)
 
         mymtx.ReleaseMutex()
         Return config

@@ -93,8 +93,8 @@ Public Class NIPM12Device
     Public Overloads Overrides Function ConnectDevice(ConnectionMode As PHYclass.ConnectMode, ByVal port_name As String)
         If (ConnectionMode = ConnectMode.SERIAL_DIRECT) Then
             comport.PortName = port_name
-            comport.BaudRate = Int32.Parse(115200.ToString)
-            comport.DataBits = Int32.Parse(8.ToString)
+            comport.BaudRate = 115200
+            comport.DataBits = 8
             comport.StopBits = System.IO.Ports.StopBits.One
             comport.Parity = System.IO.Ports.Parity.None
 
@@ -179,7 +179,7 @@ Public Class NIPM12Device
                     ' discarded.
                     comport.WriteLine("AT+SET," + address.ToString + "," + value.ToString.Replace(",", "."))
                     Try
-                        Dim temp As String = comport.ReadLine()
+                        comport.ReadLine()
                     Catch ex As Exception
                         comport.ReadTimeout = timeout
                         mymtx.ReleaseMutex()
@@ -258,7 +258,7 @@ Public Class NIPM12Device
                 If comport.IsOpen Then
                     comport.WriteLine("AT+SET," + address.ToString + "," + value.ToString)
                     Try
-                        Dim temp As String = comport.ReadLine()
+                        comport.ReadLine()
                     Catch ex As Exception
                         ' The normal restore and release at the end are skipped by the Throw, so
                         ' they are done here first.
@@ -353,12 +353,12 @@ Public Class NIPM12Device
         Dim Tr As Double = 0
         ReadDouble(84, Tr)
         ' The values at 82, 83 and 84 are rotated by one position only when this exact range
-        ' pattern holds, and the result is then stored with a save (255 is SAVE).
+        ' pattern holds, and the result is then stored with a save.
         If ((GNFast > 1) And (GNSlow < 100) And ((Tr > 0) And (Tr < 1))) Then
             WriteDecimal(82, Tr)
             WriteDecimal(83, GNFast)
             WriteDecimal(84, GNSlow)
-            WriteInt(255, 1)
+            WriteInt(SAVE, 1)
         End If
     End Sub
 
@@ -560,8 +560,7 @@ Public Class NIPM12Device
                         Dim toconvert As String = Replace(temp, "OK=", "")
 
                         Try
-                            Dim strArray As String() = Nothing
-                            strArray = toconvert.Split(";")
+                            Dim strArray As String() = toconvert.Split(";")
 
                             If (InStr(strArray(0), "false")) Then
                                 config.GChannels(ch_id).Enabled.value = False

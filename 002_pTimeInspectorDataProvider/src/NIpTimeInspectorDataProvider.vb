@@ -834,7 +834,7 @@ Public Class NIpTimeInspectorDataProvider
             IO.File.AppendAllText(FileN, "datetime" & vbCrLf)
             enable = True
         End Sub
-        Public Sub PostDate(UDATA As UiDATA)
+        Public Sub PostData(UDATA As UiDATA)
             ' Nothing is written before Start or after StopData. Each AppendAllText call opens and
             ' closes the file.
             If enable Then
@@ -1153,7 +1153,7 @@ Public Class NIpTimeInspectorDataProvider
         ' With no channels, or none read, the array is empty. Neither the recorder nor
         ' subscribers hear from such a tick.
         If UDATA.Channels.Length > 0 Then
-            RecorderData.PostDate(UDATA)
+            RecorderData.PostData(UDATA)
             ' System.Timers.Timer raises Elapsed on a thread-pool thread, so this event does not
             ' arrive on the caller's thread. UI handlers must marshal before touching controls.
             RaiseEvent NewDataAvailable(UDATA)
@@ -1169,8 +1169,8 @@ Public Class NIpTimeInspectorDataProvider
     ''' </summary>
     Public Sub comportConfig(comport As SerialPort, port_name As String)
 
-        comport.BaudRate = Integer.Parse(115200.ToString)
-        comport.DataBits = Integer.Parse(8.ToString)
+        comport.BaudRate = 115200
+        comport.DataBits = 8
         comport.StopBits = StopBits.One
         comport.Parity = Parity.None
         comport.PortName = port_name
