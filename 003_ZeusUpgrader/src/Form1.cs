@@ -30,9 +30,9 @@ namespace ZeusUpgrader
         /// This is the per-user application data folder. SaveEepromParameters creates it if it is
         /// missing.
         /// </summary>
-        string RecoveryFilePath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Sample_Devices";
+        string RecoveryFolderPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Sample_Devices";
         string FirmwarePath = Environment.GetFolderPath(Environment.SpecialFolder.Desktop);
-        string RecoveryFilePath_ = "";       
+        string RecoveryFilePath = "";       
 
         public Form1()
         {
@@ -237,11 +237,11 @@ namespace ZeusUpgrader
 
                     // The file name comes from slot 90. WriteAllText replaces an existing recovery
                     // file with the same name.
-                    RecoveryFilePath_ = RecoveryFilePath + "\\Recovery_" + Convert.ToString(RegistersValues[77 + 13]) + ".txt";
+                    RecoveryFilePath = RecoveryFolderPath + "\\Recovery_" + Convert.ToString(RegistersValues[90]) + ".txt";
 
-                    if (!Directory.Exists(RecoveryFilePath))
+                    if (!Directory.Exists(RecoveryFolderPath))
                     {
-                        Directory.CreateDirectory(RecoveryFilePath);
+                        Directory.CreateDirectory(RecoveryFolderPath);
                     }
 
                     string EEPROM_Data_out = "";
@@ -253,7 +253,7 @@ namespace ZeusUpgrader
                         EEPROM_Data_out = EEPROM_Data_out + Convert.ToString(RegistersValues[i]) + Environment.NewLine;
                     }
 
-                    File.WriteAllText(RecoveryFilePath_, EEPROM_Data_out);
+                    File.WriteAllText(RecoveryFilePath, EEPROM_Data_out);
 
                     return true; // Saved successfully                                      
                 }
@@ -288,14 +288,14 @@ namespace ZeusUpgrader
             OpenFileDialog fd = new OpenFileDialog();
             fd.Filter = "Microcontroller Recovery (*.txt)|*.txt|All files (*.*)|*.*";
             fd.FilterIndex = 2;
-            fd.InitialDirectory = RecoveryFilePath;
+            fd.InitialDirectory = RecoveryFolderPath;
             if (fd.ShowDialog() == DialogResult.OK)
             {
                 try
                 {
                     if ((myStream = fd.OpenFile()) != null)
                     {
-                        RecoveryFilePath_ = fd.FileName;
+                        RecoveryFilePath = fd.FileName;
 
                         using (var sr = new StreamReader(myStream, Encoding.UTF8, true, 1))
                         {  // Use StreamReader instead of system File.ReadAllLines(), pending out of memory issue
@@ -337,7 +337,7 @@ namespace ZeusUpgrader
         private bool Connect()
         {
             comport.BaudRate = 115200;
-            comport.DataBits = Convert.ToInt16(8);
+            comport.DataBits = 8;
             comport.StopBits = StopBits.One;
             comport.Parity = Parity.None;
             comport.PortName = comboBox1.Text;           
@@ -445,8 +445,7 @@ namespace ZeusUpgrader
                     return value;
                 }
 
-                string RetData = "";
-                RetData = data_in.Replace("OK=", "");
+                string RetData = data_in.Replace("OK=", "");
 
                 try
                 {
@@ -486,8 +485,7 @@ namespace ZeusUpgrader
                 return value;
             }
 
-            string RetData = "";
-            RetData = data_in.Replace("OK=", "");
+            string RetData = data_in.Replace("OK=", "");
 
             try
             {
@@ -509,7 +507,7 @@ namespace ZeusUpgrader
 
         private decimal ReadDecimal(int address)
         {
-            decimal value = new decimal(0);
+            decimal value = 0;
             if (comport.IsOpen)
             {
                 comport.ReadTimeout = 300;
@@ -536,8 +534,7 @@ namespace ZeusUpgrader
                     return value;
                 }
 
-                string RetData = "";
-                RetData = data_in.Replace("OK=", "");
+                string RetData = data_in.Replace("OK=", "");
 
                 try
                 {
@@ -545,7 +542,7 @@ namespace ZeusUpgrader
                     {
                         // Example: a reply of "OK=12345" from a module with serial number above
                         // 714 gives 1.2345.
-                        value = Convert.ToDecimal(RetData, invC) / (new decimal(10000));
+                        value = Convert.ToDecimal(RetData, invC) / 10000m;
                     }
                     else
                     {
@@ -554,7 +551,7 @@ namespace ZeusUpgrader
                 }
                 catch (Exception ex)
                 {
-                    value = Convert.ToDecimal(0);
+                    value = 0;
                 }
 
                 return value;
@@ -584,8 +581,7 @@ namespace ZeusUpgrader
                     return value30;
                 }
 
-                string RetData = "";
-                RetData = data_in.Replace("OK=", "");
+                string RetData = data_in.Replace("OK=", "");
 
                 value30 = RetData.Split(';');
 
@@ -784,12 +780,12 @@ namespace ZeusUpgrader
                     // This is the inverse of ReadDecimal's scaling. For example, 1.2345 is sent as
                     // "12345.00000000000000". It is rounded to 9 places and padded to 14, always
                     // with a dot.
-                    string number = Math.Round(value * (new decimal(10000)), (9)).ToString("0.00000000000000", invC);
+                    string number = Math.Round(value * 10000m, 9).ToString("0.00000000000000", invC);
                     comport.WriteLine("AT+SETb," + address + "," + number);                    
                 }
                 else
                 {
-                    string number = Math.Round(value, (9)).ToString("0.00000000000000", invC);
+                    string number = Math.Round(value, 9).ToString("0.00000000000000", invC);
                     comport.WriteLine("AT+SET," + address + "," + number);
                 }
             }
