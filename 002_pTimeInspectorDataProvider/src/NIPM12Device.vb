@@ -159,6 +159,21 @@ Public Class NIPM12Device
     End Function
 
 
+    ''' <summary>
+    ''' Reads one reply line. When none comes, the caller's ReadTimeout is restored and the mutex
+    ''' released before "Timeout" is thrown, because the Throw skips the caller's own restore and
+    ''' release.
+    ''' </summary>
+    Private Function ReadReply(ByVal timeout As Integer) As String
+        Try
+            Return comport.ReadLine()
+        Catch ex As Exception
+            comport.ReadTimeout = timeout
+            mymtx.ReleaseMutex()
+            Throw New Exception("Timeout")
+        End Try
+    End Function
+
     Private Sub WriteDouble(ByVal address As UInt32, ByVal value As Double)
 
         Dim timeout As Integer
@@ -178,13 +193,7 @@ Public Class NIPM12Device
                     ' into a dot. For example, 56,5 is sent as 56.5. The reply line is read and
                     ' discarded.
                     comport.WriteLine("AT+SET," + address.ToString + "," + value.ToString.Replace(",", "."))
-                    Try
-                        comport.ReadLine()
-                    Catch ex As Exception
-                        comport.ReadTimeout = timeout
-                        mymtx.ReleaseMutex()
-                        Throw New Exception("Timeout")
-                    End Try
+                    ReadReply(timeout)
 
                 Else
 
@@ -213,14 +222,7 @@ Public Class NIPM12Device
                     ' request.
                     comport.ReadExisting()
                     comport.WriteLine("AT+GET," + address.ToString)
-                    Dim temp As String
-                    Try
-                        temp = comport.ReadLine()
-                    Catch ex As Exception
-                        comport.ReadTimeout = timeout
-                        mymtx.ReleaseMutex()
-                        Throw New Exception("Timeout")
-                    End Try
+                    Dim temp As String = ReadReply(timeout)
                     ' A reply "OK=27.5" becomes 27.5. Anything that does not parse, including an
                     ' error line, yields 0.
                     Dim toconvert As String = Replace(temp, "OK=", "")
@@ -257,15 +259,7 @@ Public Class NIPM12Device
             Case ConnectMode.SERIAL_DIRECT
                 If comport.IsOpen Then
                     comport.WriteLine("AT+SET," + address.ToString + "," + value.ToString)
-                    Try
-                        comport.ReadLine()
-                    Catch ex As Exception
-                        ' The normal restore and release at the end are skipped by the Throw, so
-                        ' they are done here first.
-                        comport.ReadTimeout = timeout
-                        mymtx.ReleaseMutex()
-                        Throw New Exception("Timeout")
-                    End Try
+                    ReadReply(timeout)
 
                 Else
 
@@ -289,13 +283,7 @@ Public Class NIPM12Device
             Dim temp = value.ToString("0.00000000000000", invC)
             comport.WriteLine("AT+SET," + address.ToString + "," + temp)
 
-            Try
-                comport.ReadLine()
-            Catch ex As Exception
-                comport.ReadTimeout = timeout
-                mymtx.ReleaseMutex()
-                Throw New Exception("Timeout")
-            End Try
+            ReadReply(timeout)
         Else
 
         End If
@@ -321,14 +309,7 @@ Public Class NIPM12Device
 
                     comport.ReadExisting()
                     comport.WriteLine("AT+GET," + address.ToString)
-                    Dim temp As String
-                    Try
-                        temp = comport.ReadLine()
-                    Catch ex As Exception
-                        comport.ReadTimeout = timeout
-                        mymtx.ReleaseMutex()
-                        Throw New Exception("Timeout")
-                    End Try
+                    Dim temp As String = ReadReply(timeout)
                     ' Only a reply containing "=false" gives 0. Any other line, including an error
                     ' reply, gives 1.
                     If InStr(temp, "=false") Then
@@ -662,14 +643,7 @@ Public Class NIPM12Device
                     comport.ReadExisting()
                     comport.WriteLine("AT+GETSTATUS")
 
-                    Dim temp As String
-                    Try
-                        temp = comport.ReadLine()
-                    Catch ex As Exception
-                        comport.ReadTimeout = timeout
-                        mymtx.ReleaseMutex()
-                        Throw New Exception("Timeout")
-                    End Try
+                    Dim temp As String = ReadReply(timeout)
 
                     Dim toconvert As String = Replace(temp, "OK=", "")
 
